@@ -31,7 +31,7 @@ Public Class ProfileImage
             format = ImageFormat.Gif
             contentType = "image/gif"
 
-            img = Image.FromFile(Path.Combine(Server.MapPath("."), String.Format("images\{0}", imageFileName)))
+            img = Image.FromFile(Path.Combine(Server.MapPath("."), String.Format("images/{0}", imageFileName)))
         End If
 
         img.Save(Response.OutputStream, format)
