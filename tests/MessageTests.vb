@@ -7,6 +7,16 @@ Public Class MessageTests
         Me.Site = site
     End Sub
 
+    ''' <summary>Signs alice in, sends each query from her session, and gives the lines that the message log gained.</summary>
+    Private Function SentByAlice(ParamArray queries As String()) As String()
+        Dim token = Site.Token("alice")
+        Return Site.LogLines(Sub()
+                                 For Each query In queries
+                                     Site.Send($"{query}&sessionkey={token}")
+                                 Next
+                             End Sub)
+    End Function
+
     <Fact>
     Public Sub OnlineUsersComeOnePageAtATimeAndNotForAnUnknownSession()
         Dim token = Site.Token("alice")
@@ -58,22 +68,19 @@ Public Class MessageTests
 
     <Fact>
     Public Sub GroupChatInvitesDropMalformedEntries()
-        Dim token = Site.Token("alice")
-        Dim lines = Site.LogLines(Sub() Site.Send($"type=104&sessionkey={token}&gckey=g&users=bob~Bob|carol|~Carol|carol~|carol~Carol"))
+        Dim lines = SentByAlice("type=104&gckey=g&users=bob~Bob|carol|~Carol|carol~|carol~Carol")
         Assert.Equal({Site.Line(2, "alice", "bob", "Bob", "g", ""), Site.Line(2, "alice", "carol", "Carol", "g", "")}, lines)
     End Sub
 
     <Fact>
     Public Sub GroupChatMessageGoesToEachNonEmptyUser()
-        Dim token = Site.Token("alice")
-        Dim lines = Site.LogLines(Sub() Site.Send($"type=103&sessionkey={token}&gckey=g&users=bob||carol&m=hello"))
+        Dim lines = SentByAlice("type=103&gckey=g&users=bob||carol&m=hello")
         Assert.Equal({Site.Line(1, "alice", "bob", "hello", "g", ""), Site.Line(1, "alice", "carol", "hello", "g", "")}, lines)
     End Sub
 
     <Fact>
     Public Sub RemovalIsSentForEachReceiverAndRemovedUser()
-        Dim token = Site.Token("alice")
-        Dim lines = Site.LogLines(Sub() Site.Send($"type=4&sessionkey={token}&gckey=g&users=bob||carol&removeusers=dave||erin|"))
+        Dim lines = SentByAlice("type=4&gckey=g&users=bob||carol&removeusers=dave||erin|")
         Assert.Equal({Site.Line(4, "alice", "bob", "dave", "g", ""), Site.Line(4, "alice", "bob", "erin", "g", ""),
                       Site.Line(4, "alice", "carol", "dave", "g", ""), Site.Line(4, "alice", "carol", "erin", "g", "")}, lines)
     End Sub
@@ -89,12 +96,9 @@ Public Class MessageTests
 
     <Fact>
     Public Sub AnnouncementsAndMailGoOfflineForReceiversTaggedOfflineUsers()
-        Dim token = Site.Token("alice")
-        Dim lines = Site.LogLines(Sub()
-                                      Site.Send($"type=5&sessionkey={token}&m=news&tousers=bob,carol~Offline Users,dave~Other")
-                                      Site.Send($"type=6&sessionkey={token}&m=body&tousers=bob~Offline Users,carol&subject=Hi")
-                                      Site.Send($"type=9&sessionkey={token}&m=later&tousers=bob~Offline Users")
-                                  End Sub)
+        Dim lines = SentByAlice("type=5&m=news&tousers=bob,carol~Offline Users,dave~Other",
+                                "type=6&m=body&tousers=bob~Offline Users,carol&subject=Hi",
+                                "type=9&m=later&tousers=bob~Offline Users")
         Assert.Equal({Site.Line(5, "alice", "bob", "news", "", ""), Site.Line(7, "alice", "carol", "news", "", ""),
                       Site.Line(5, "alice", "dave", "news", "", ""), Site.Line(8, "alice", "bob", "body", "", "Hi"),
                       Site.Line(6, "alice", "carol", "body", "", "Hi"), Site.Line(9, "alice", "bob", "later", "", "")}, lines)
@@ -102,12 +106,7 @@ Public Class MessageTests
 
     <Fact>
     Public Sub BuzzGoesToTheUserNamed()
-        Dim token = Site.Token("alice")
-        Dim lines = Site.LogLines(Sub()
-                                      Site.Send($"type=15&sessionkey={token}&touser=bob")
-                                      Site.Send($"type=15&sessionkey={token}")
-                                  End Sub)
-        Assert.Equal({Site.Line(15, "alice", "bob", "", "", "")}, lines)
+        Assert.Equal({Site.Line(15, "alice", "bob", "", "", "")}, SentByAlice("type=15&touser=bob", "type=15"))
     End Sub
 
     <Fact>
