@@ -50,7 +50,7 @@ Public Class Login
                         Dim objType = loginResult.GetType()
                         Dim pInfo As PropertyInfo
                         For Each pInfo In objType.GetProperties
-                            s.AppendFormat("<input type=hidden name=""{0}"" value=""{1}"" />", pInfo.Name, pInfo.GetValue(loginResult, Nothing))
+                            s.AppendFormat("<input type=hidden name=""{0}"" value=""{1}"" />", pInfo.Name, HttpUtility.HtmlEncode(pInfo.GetValue(loginResult, Nothing)))
                         Next
                         s.Append("</form>")
 
@@ -119,6 +119,8 @@ Public Class Login
             Dim ocrypt As New Crypt
             authentication_cookie.Values.Add("OMBROUSERNAME", UserKey.Text)
             authentication_cookie.Values.Add("OMBROPASSWORD", ocrypt.encrypt(Password.Text))
+            authentication_cookie.HttpOnly = True
+            authentication_cookie.Secure = Request.IsSecureConnection
             Response.Cookies.Add(authentication_cookie)
         End If
     End Sub

@@ -18,6 +18,7 @@ Public Class PageTests
             Assert.Equal("Success", Site.Field(page, "Status"))
             Assert.Matches("^[0-9a-f]{32}$", Site.Field(page, "AccessToken"))
             Assert.Equal({"bob", "Bob Baker", "Sales", "Male"}, {"UserKey", "DisplayName", "GroupName", "Gender"}.Select(Function(name) Site.Field(page, name)))
+            Assert.Equal("Carol ""Cookie"" Cook", WebUtility.HtmlDecode(Site.Field(Site.SignIn(client, "carol", "carol-pw"), "DisplayName")))
         End Using
     End Sub
 
@@ -41,6 +42,7 @@ Public Class PageTests
         Dim cookies As New CookieContainer()
         Using client = Site.NewClient(cookies)
             Site.SignIn(client, "carol", "carol-pw", remember:=True)
+            Assert.True(cookies.GetCookies(Site.Address)("OMBROAUTH").HttpOnly)
             Dim cookie = cookies.GetCookies(Site.Address)("OMBROAUTH").Value
             Assert.Matches("^OMBROUSERNAME=carol&OMBROPASSWORD=[\w-]+$", cookie)
             Assert.DoesNotContain("carol-pw", cookie)
