@@ -34,9 +34,12 @@ Public Class ProfileImage
             img = Image.FromFile(Path.Combine(Server.MapPath("."), String.Format("images/{0}", imageFileName)))
         End If
 
-        img.Save(Response.OutputStream, format)
-        Response.ContentType = contentType
-        img.Dispose()
+        Try
+            img.Save(Response.OutputStream, format)
+            Response.ContentType = contentType
+        Finally
+            img.Dispose()
+        End Try
     End Sub
 
     Private Function GetUser(ByVal accessToken As String, ByVal userkey As String) As User
@@ -60,7 +63,7 @@ Public Class ProfileImage
             Return
         End If
         Try
-            Using fls As New FileStream(FilePath, FileMode.OpenOrCreate, FileAccess.Write)
+            Using fls As New FileStream(FilePath, FileMode.Create, FileAccess.Write)
                 Using bwr As New BinaryWriter(fls)
                     bwr.Write(ImageData)
                     bwr.Flush()
@@ -68,6 +71,7 @@ Public Class ProfileImage
                 End Using
             End Using
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 End Class
