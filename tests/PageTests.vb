@@ -42,8 +42,9 @@ Public Class PageTests
         Dim cookies As New CookieContainer()
         Using client = Site.NewClient(cookies)
             Site.SignIn(client, "carol", "carol-pw", remember:=True)
-            Assert.True(cookies.GetCookies(Site.Address)("OMBROAUTH").HttpOnly)
-            Dim cookie = cookies.GetCookies(Site.Address)("OMBROAUTH").Value
+            Dim saved = cookies.GetCookies(Site.Address)("OMBROAUTH")
+            Assert.True(saved.HttpOnly)
+            Dim cookie = saved.Value
             Assert.Matches("^OMBROUSERNAME=carol&OMBROPASSWORD=[\w-]+$", cookie)
             Assert.DoesNotContain("carol-pw", cookie)
 
