@@ -9,7 +9,7 @@ Public Class ProfileImage
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim img As Image = Nothing
         Dim format As ImageFormat = ImageFormat.Jpeg
-        Dim isDefaultImg As Boolean
+        Dim hasPhoto As Boolean
         Dim contentType As String = "image/jpeg"
 
         If Not String.IsNullOrEmpty(Request("AccessToken")) AndAlso Not String.IsNullOrEmpty(Request("userkey")) Then
@@ -17,12 +17,12 @@ Public Class ProfileImage
 
             If photoData IsNot Nothing Then
                 img = Image.FromStream(New MemoryStream(photoData))
-                isDefaultImg = True
+                hasPhoto = True
             End If
         End If
 
 
-        If Not isDefaultImg Then
+        If Not hasPhoto Then
             Dim userInfo = GetUser(Request("AccessToken"), Request("userkey"))
             Dim imageFileName = "male_big.gif"
 
