@@ -94,7 +94,7 @@ Public Class SendMessage
                         toUser = offlinestr(0)
                         ' Splitting on "~" always gives at least two parts here, because the text
                         ' contains "~", so index 1 exists.
-                        Dim offline As Boolean = CBool(IIf(offlinestr(1) = "Offline Users", True, False))
+                        Dim offline As Boolean = offlinestr(1) = "Offline Users"
                         If Not String.IsNullOrEmpty(offlinestr(0)) Then
                             ' An announcement or mail to a receiver tagged exactly "Offline Users"
                             ' becomes its offline form. Any other tag, or an empty name, keeps the
@@ -126,7 +126,6 @@ Public Class SendMessage
     End Sub
     Private Sub SendStatus(ByVal type As LS_MODE)
         Dim key As String = Convert.ToString(Request("sessionkey"))
-        Dim [from] As String = Convert.ToString(Request("from"))
         Dim status As String = Convert.ToString(Request("status"))
         LSPro.SendMessage(key, type, status)
     End Sub
@@ -216,8 +215,8 @@ Public Class SendMessage
     Private Function JsonSerialize(ByVal content As Object) As String
         ' A Nothing result is written as an empty JSON object rather than "null".
         If content Is Nothing Then Return "{}"
-        Dim ses As New System.Web.Script.Serialization.JavaScriptSerializer
-        Return ses.Serialize(content)
+        Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer
+        Return serializer.Serialize(content)
     End Function
 
 End Class
