@@ -18,7 +18,7 @@ Public Class Default_
 
         Dim userData = New With {.AccessToken = accessToken, .DisplayName = displayName, .UserKey = userKey, .GroupName = groupName, .Gender = genderText, .UserStatus = String.Empty}
 
-        Dim  sb As StringBuilder = New StringBuilder()
+        Dim sb As StringBuilder = New StringBuilder()
         litPhoto.Text = "<img src='" & HttpUtility.HtmlAttributeEncode("ProfileImage.aspx?AccessToken=" & HttpUtility.UrlEncode(accessToken) & "&userkey=" & HttpUtility.UrlEncode(userKey)) & "' />"
 
         litLogOut.Text = String.Format("<a tabindex=""-1"" href=""javascript:WEBACTION.logout(true);"">Sign Out</a>", accessToken)
